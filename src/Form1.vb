@@ -159,6 +159,7 @@ Public Class Form1
 
         RutaProg = ListView1.Items(index).SubItems(3).Text
         NombProg = ListView1.Items(index).Text
+        Porcentaje = 0
         LabelStatus.Text = "Conectando..."
         Application.DoEvents()
 
