@@ -136,6 +136,7 @@ Public Class Form1Pruebas
             Seleccionar(Ventana, "Demo")
             Pulsar(Ventana, "btnStartDownload")
             Esperar(Function() Mensajes.Count = 3)
+            ' A download that fails after a successful one must not install anything.
             File.Delete(Path.Combine(Sitio, "Otro.exe"))
             Seleccionar(Ventana, "Otro")
             Pulsar(Ventana, "btnStartDownload")
