@@ -175,7 +175,7 @@ Public Class Form1
     End Sub
 
     Private Sub client_DownloadCompleted(ByVal sender As Object, ByVal e As ComponentModel.AsyncCompletedEventArgs)
-        If Porcentaje = 100 Then
+        If Porcentaje = 100 And e.Error Is Nothing Then
             Try
                 LabelStatus.Text = "Actualizando Programa..."
                 btnStartDownload.Text = "Actualizando Programa..."
@@ -189,23 +189,30 @@ Public Class Form1
                     End If
                 Next
 
+                System.IO.File.Copy(Temp + "\" + NombProg + ".exe", RutaProg + ".nuevo", True)
+
+                Dim Intentos As Integer = 0
                 While True
                     Try
                         System.IO.File.Delete(RutaProg)
                         Exit While
                     Catch ex As Exception
-
+                        Intentos += 1
+                        If Intentos = 50 Then Throw
+                        Threading.Thread.Sleep(100)
                     End Try
                 End While
 
-                System.IO.File.Copy(Temp + "\" + NombProg + ".exe", RutaProg)
+                System.IO.File.Move(RutaProg + ".nuevo", RutaProg)
 
-                While True
+                Intentos = 0
+                While Intentos < 50
                     Try
                         System.IO.File.Delete(Temp + "\" + NombProg + ".exe")
                         Exit While
                     Catch ex As Exception
-
+                        Intentos += 1
+                        Threading.Thread.Sleep(100)
                     End Try
                 End While
 

@@ -123,7 +123,7 @@ Public Class Form1Pruebas
 
     <Fact>
     Public Sub ActualizarSeleccionado_AvisaDeLosErrores()
-        Registrar("Demo", "1.0.0.0")
+        Dim Demo As String = Registrar("Demo", "1.0.0.0")
         CrearPrograma(Sitio, "Demo", "2.0.0.0")
         Dim Otro As String = Registrar("Otro", "1.0.0.0")
         CrearPrograma(Sitio, "Otro", "2.0.0.0")
@@ -144,6 +144,14 @@ Public Class Form1Pruebas
             Assert.Equal({"Selecciona el programa a Actualizar", "Este programa aun no es posible actualizar"}, Mensajes.Take(2))
             Assert.Equal("Descarga Fallida", Mensajes(3))
             Assert.Equal("1.0.0.0", Version(Otro))
+            ' A program file that can't be deleted is kept, and the error shown.
+            Process.Start("chattr", "+i " + Demo).WaitForExit()
+            Seleccionar(Ventana, "Demo")
+            Pulsar(Ventana, "btnStartDownload")
+            Esperar(Function() Ventana.Controls("btnStartDownload").Enabled)
+            Process.Start("chattr", "-i " + Demo).WaitForExit()
+            Assert.NotEqual("Actualizado", Ventana.Controls("LabelStatus").Text)
+            Assert.True(File.Exists(Demo))
         End Using
     End Sub
 
