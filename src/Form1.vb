@@ -259,8 +259,11 @@ Public Class Form1
 
 
         Dim Respuesta As String
+        Dim Instalada As Version = Nothing
+        Dim Disponible As Version = Nothing
 
         For Each Programa As ListViewItem In Me.ListView1.Items
+            Respuesta = Nothing
             On Error Resume Next
             Respuesta = getPageSource("http://www.vendor.example/updates/?Programa=" + Programa.Text)
             If Programa.SubItems(1).Text = Respuesta Then
@@ -275,7 +278,7 @@ Public Class Form1
                         Programa.ForeColor = Color.Orange
                         Programa.SubItems(2).Text = "NoDisponible"
                     Else
-                        If Programa.SubItems(1).Text < Respuesta Then
+                        If Version.TryParse(Programa.SubItems(1).Text, Instalada) AndAlso Version.TryParse(Respuesta, Disponible) AndAlso Instalada < Disponible Then
                             Programa.ForeColor = Color.Red
                             Programa.SubItems(2).Text = Respuesta
                             btnStartDownload.Enabled = True

@@ -97,11 +97,14 @@ Public Class Form1Pruebas
         Registrar("Igual", "1.0.0.0")
         CrearPrograma(Sitio, "Igual", "1.0.0.0")
         Registrar("Ausente", "1.0.0.0")
+        Registrar("Diez", "9.0.0.0")
+        CrearPrograma(Sitio, "Diez", "10.0.0.0")
         Using Ventana As PriteFen.Form1 = Abrir()
             Pulsar(Ventana, "ButtonBuscarAct")
             Assert.Contains("Demo|1.0.0.0|2.0.0.0|Red", Filas(Ventana))
             Assert.Contains("Igual|1.0.0.0|Actualizado|Green", Filas(Ventana))
             Assert.Contains("Ausente|1.0.0.0|NoDisponible|Orange", Filas(Ventana))
+            Assert.Contains("Diez|9.0.0.0|10.0.0.0|Red", Filas(Ventana))
         End Using
     End Sub
 
