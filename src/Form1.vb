@@ -14,7 +14,7 @@ Public Class Form1
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Me.Text = Application.ProductName & " " & Application.ProductVersion
         Dim args() As String
-        ReDim args(2)
+        ReDim args(Math.Max(2, My.Application.CommandLineArgs.Count - 1))
         For i = 0 To My.Application.CommandLineArgs.Count - 1
             args(i) = My.Application.CommandLineArgs(i)
         Next
@@ -78,6 +78,7 @@ Public Class Form1
                 oRegkey = MainKey.CreateSubKey(sKey, RegistryKeyPermissionCheck.Default)
             End If
             oRegkey.SetValue(sKeyName, oNameValue, RegType)
+            oRegkey.Close()
 
             WriteSubKeyValue = True
         Catch ex As Exception
@@ -96,6 +97,7 @@ Public Class Form1
 
             End If
             oNameValue = oRegKey.GetValue(sKeyName)
+            oRegKey.Close()
             sTemp1 = oNameValue.ToString
         Catch ex As Exception
 
@@ -123,12 +125,14 @@ Public Class Form1
             MyVersion = ReadRegistryValue(Registry.CurrentUser, "Software\Alrara Soft\" + NombrePrograma, "Ruta", Nothing)
 
             Dim myFileVersionInfo As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(MyVersion)
+            If Err.Number <> 0 Then Continue For
             itmListViewRow = Me.ListView1.Items.Add(myFileVersionInfo.FileDescription)
             itmListViewRow.SubItems.Add(myFileVersionInfo.FileVersion)
             itmListViewRow.SubItems.Add("")
             itmListViewRow.SubItems.Add(myFileVersionInfo.FileName)
 
         Next
+        rkParent.Close()
 
 
     End Sub
@@ -136,6 +140,7 @@ Public Class Form1
     Private Sub client_ProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
         Dim bytesIn As Double = Double.Parse(e.BytesReceived.ToString())
         Dim bytesTotal As Double = Double.Parse(e.TotalBytesToReceive.ToString())
+        If bytesTotal < 0 Then bytesTotal = bytesIn
         Porcentaje = bytesIn / bytesTotal * 100
 
         LabelStatus.Text = Integer.Parse(Math.Truncate(Porcentaje).ToString()) & "%(" & Integer.Parse(Math.Truncate(bytesIn / 1024).ToString()) & " KB/" & bytesTotal / 1024 & " KB)"
