@@ -114,7 +114,7 @@ Public Class Form1
 
         For Each skName As String In rkParent.GetSubKeyNames()
 
-            Dim MyVersion As String
+            Dim Ruta As String
             Dim NombrePrograma As String
 
             'Intenta obtener version especificada o la predeterminada
@@ -122,9 +122,9 @@ Public Class Form1
 
             NombrePrograma = skName
 
-            MyVersion = ReadRegistryValue(Registry.CurrentUser, "Software\Alrara Soft\" + NombrePrograma, "Ruta", Nothing)
+            Ruta = ReadRegistryValue(Registry.CurrentUser, "Software\Alrara Soft\" + NombrePrograma, "Ruta", Nothing)
 
-            Dim myFileVersionInfo As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(MyVersion)
+            Dim myFileVersionInfo As System.Diagnostics.FileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(Ruta)
             If Err.Number <> 0 Then Continue For
             itmListViewRow = Me.ListView1.Items.Add(myFileVersionInfo.FileDescription)
             itmListViewRow.SubItems.Add(myFileVersionInfo.FileVersion)
@@ -187,10 +187,10 @@ Public Class Form1
                 Application.DoEvents()
 
                 Dim ArrayProc As System.Diagnostics.Process() = System.Diagnostics.Process.GetProcesses()
-                Dim SimplProxy As System.Diagnostics.Process
-                For Each SimplProxy In ArrayProc
-                    If SimplProxy.ProcessName = NombProg Then
-                        SimplProxy.Kill()
+                Dim Proceso As System.Diagnostics.Process
+                For Each Proceso In ArrayProc
+                    If Proceso.ProcessName = NombProg Then
+                        Proceso.Kill()
                     End If
                 Next
 
