@@ -2,7 +2,6 @@ Imports Microsoft.Win32
 Imports System.Net
 
 Public Class Form1
-    Dim FileDetail As System.IO.FileInfo
     Dim Porcentaje As Double
 
     Dim RutaProg As String
@@ -89,13 +88,10 @@ Public Class Form1
     End Function
     Public Function ReadRegistryValue(ByVal MainKey As RegistryKey, ByVal sKey As String, ByVal sKeyName As String, _
         ByRef oNameValue As Object) As String
-        Dim sTemp1 As New String("")
+        Dim sTemp1 As String = ""
         Dim oRegKey As RegistryKey
         Try
             oRegKey = MainKey.OpenSubKey(sKey, True)
-            If oRegKey Is Nothing Then
-
-            End If
             oNameValue = oRegKey.GetValue(sKeyName)
             oRegKey.Close()
             sTemp1 = oNameValue.ToString
@@ -108,7 +104,7 @@ Public Class Form1
 
     Sub ObtenerProgramas()
         Dim rkParent As Microsoft.Win32.RegistryKey
-        Dim itmListViewRow As New ListViewItem
+        Dim itmListViewRow As ListViewItem
 
         rkParent = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SOFTWARE\Alrara Soft")
 
@@ -138,13 +134,13 @@ Public Class Form1
     End Sub
 
     Private Sub client_ProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
-        Dim bytesIn As Double = Double.Parse(e.BytesReceived.ToString())
-        Dim bytesTotal As Double = Double.Parse(e.TotalBytesToReceive.ToString())
+        Dim bytesIn As Double = e.BytesReceived
+        Dim bytesTotal As Double = e.TotalBytesToReceive
         If bytesTotal < 0 Then bytesTotal = bytesIn
         Porcentaje = bytesIn / bytesTotal * 100
 
-        LabelStatus.Text = Integer.Parse(Math.Truncate(Porcentaje).ToString()) & "%(" & Integer.Parse(Math.Truncate(bytesIn / 1024).ToString()) & " KB/" & bytesTotal / 1024 & " KB)"
-        ProgressBar1.Value = Integer.Parse(Math.Truncate(Porcentaje).ToString())
+        LabelStatus.Text = Math.Truncate(Porcentaje) & "%(" & Math.Truncate(bytesIn / 1024) & " KB/" & bytesTotal / 1024 & " KB)"
+        ProgressBar1.Value = Math.Truncate(Porcentaje)
     End Sub
 
     Private Sub btnStartDownload_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnStartDownload.Click
