@@ -228,7 +228,7 @@ Public Class Form1
                     Close()
                 Else
 
-                    Dim myresult As DialogResult = MessageBox.Show("La actualizacion ha finalizado exitosamente" + Chr(13) + Chr(10) + Chr(13) + Chr(10) + "¿Desesas Ejecutar el programa?", "Terminado", MessageBoxButtons.YesNo)
+                    Dim myresult As DialogResult = MessageBox.Show("La actualizacion ha finalizado exitosamente" + vbCrLf + vbCrLf + "¿Desesas Ejecutar el programa?", "Terminado", MessageBoxButtons.YesNo)
                     If myresult = Windows.Forms.DialogResult.Yes Then
                         Process.Start(RutaProg)
                         Close()
